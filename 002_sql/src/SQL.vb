@@ -186,6 +186,8 @@ Public Class SQL
                 retValue = sqlConnectionString
             Case "BEHANDLUNG_64"
                 retValue = sqlConnectionString
+            Case "Jalnevan64"
+                retValue = sqlConnectionString
         End Select
         Return retValue
     End Function
@@ -558,7 +560,7 @@ Public Class SQL
         Dim SqlCmd As String
         Dim termine As String(,)
         SqlCmd = "SELECT  [IDX], [Therapeut], [Datum], [Uhrzeit], [Behandlung_IDX], [Behandlung_2], [Bemerkung], [Zugeordnet], [Patient], [Subject], [Text], [Kategorie] FROM Termin WHERE Therapeut = " + Convert.ToString(userId) + " and Datum >CONVERT(DATETIME,'" + von.ToString("dd.MM.yyyy") + "', 104) and Uhrzeit < CONVERT(DATETIME,'" + bis.ToString("dd.MM.yyyy") + "', 104)"
-        termine = runSelectMultiColSql("BEHANDLUNG_64", SqlCmd, 13)
+        termine = runSelectMultiColSql("BEHANDLUNG_64", SqlCmd, 12)
         Return termine
     End Function
     Public Shared Function LoadTermineForUserTime(ByVal userId As Integer, ByVal von As String, ByVal bis As String) As String(,)

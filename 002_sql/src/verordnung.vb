@@ -63,7 +63,7 @@ Public Module verordnung
         ' The date is compared as text in the current culture's short date format. A match
         ' therefore depends on how the server reads that string.
         sSQL = "SELECT TOP 1000 [IDX] " & " FROM [DALDEMEX].[dbo].[Behandlungen_ERGO_64] where Arzt = " & ArztID.ToString & " and Patient = " & Patientid.ToString & " and HMVTyp = '" & Replace(HMVType, "'", "''") & "'" & " and Rezept_Datum = " & "'" & Datum.ToShortDateString & "'"
-        Return runSelectMultiColSql("Ergosoft64", sSQL, 11)
+        Return runSelectMultiColSql("Ergosoft64", sSQL, 1)
 
     End Function
 
