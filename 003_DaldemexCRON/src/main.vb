@@ -120,6 +120,7 @@ Module main
 
         While True
             receive.getMails()
+            reminder.doReminderTask()
             Thread.Sleep(globals.SleepTime * 1000)
         End While
     End Sub

@@ -61,7 +61,7 @@ Module reminder
         Dim benutzerIDX As Integer
         Dim profile() As String = Nothing
 
-        benutzerIDX = saveCastToInteger(1)
+        benutzerIDX = saveCastToInteger(termin(1))
 
         'termin(9) = Bezeichnung
         'termin(6) = Notiz
