@@ -97,7 +97,7 @@ Module dailyUpdate
         Dim eventBytes = enc.GetBytes(termineICS.ToString)
         Dim stream As New System.IO.MemoryStream(eventBytes)
 
-        Dim attachment As New System.Net.Mail.Attachment(stream, "event.ics", "text/calendar")
+        Dim attachment As New System.Net.Mail.Attachment(stream, "Terminuebersicht.ics", "text/calendar")
         attachment.ContentDisposition.FileName = "Terminuebersicht.ics"
 
 

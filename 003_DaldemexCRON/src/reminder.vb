@@ -115,7 +115,7 @@ Module reminder
                 Dim location As String = termin(6)
 
                 Dim stream As MemoryStream = buildICSAttachment(dtStart, dtEnd, location, summary)
-                Dim attachment As New System.Net.Mail.Attachment(stream, "event.ics", "text/calendar")
+                Dim attachment As New System.Net.Mail.Attachment(stream, "neuerTermin.ics", "text/calendar")
                 attachment.ContentDisposition.FileName = "neuerTermin.ics"
                 mail.Attachments.Add(attachment)
 
