@@ -6,13 +6,10 @@ Imports System.Collections.ObjectModel
 Namespace DevComponents.DotNetBar.SuperGrid
     Public Enum FilterMatchType
         None
-        RegularExpressions
-        Wildcards
     End Enum
 
     Public Enum GroupBoxEffects
         None
-        Move
     End Enum
 
     Public Class SuperGridControl
@@ -143,12 +140,6 @@ Namespace DevComponents.DotNetBar.SuperGrid
             item.Owner = Me
             MyBase.InsertItem(index, item)
         End Sub
-
-        Protected Overrides Sub RemoveItem(ByVal index As Integer)
-            If panel.ActiveRow Is Me(index) Then panel.ActiveRow = Nothing
-            Me(index).Owner = Nothing
-            MyBase.RemoveItem(index)
-        End Sub
     End Class
 
     Public Class GridColumn
@@ -218,23 +209,14 @@ Namespace DevComponents.DotNetBar.SuperGrid.Style
     Public Enum Tbool
         NotSet
         [True]
-        [False]
     End Enum
 
     Public Enum Alignment
         NotSet
-        TopLeft
-        MiddleLeft
-        MiddleCenter
     End Enum
 
     Public Enum BackFillType
         None
-        Angle
-        Center
-        HorizontalCenter
-        VerticalCenter
-        ForwardDiagonal
     End Enum
 
     Public Class BorderColor

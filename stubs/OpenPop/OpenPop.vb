@@ -48,7 +48,6 @@ Namespace OpenPop.Mime
 
         Public Function ToMailMessage() As System.Net.Mail.MailMessage
             Dim mail As New System.Net.Mail.MailMessage()
-            mail.Subject = mime.Subject
             mail.Body = mime.TextBody
             Return mail
         End Function
