@@ -84,9 +84,13 @@ Public Class SqlTests
         Assert.Equal(0, sql.SQL.checkSingleDataset(none))
         Assert.Null(sql.SQL.runSelectSql("Ergosoft64", "SELECT Vorname FROM Benutzer WHERE lfdnr = 99"))
 
+        Dim tooWide As String(,) = sql.SQL.runSelectMultiColSql("Ergosoft64", "SELECT Vorname FROM Benutzer ORDER BY lfdnr", 2)
+        Assert.Equal(1, errors(1).ErrCode)
+        Assert.Equal({"Anna", Nothing, Nothing}, sql.SQL.getDatensatz(tooWide, 0))
+
         sql.SQL.Init("Data Source=" & Path.Combine(db & ".fehlt", "daldemex.db"))
         Assert.Null(sql.SQL.runSelectSql("Ergosoft64", "SELECT Vorname FROM Benutzer"))
-        Assert.Equal(12, errors(1).ErrCode)
+        Assert.Equal(12, errors(2).ErrCode)
         RemoveHandler sql.SQL.DBError, onError
     End Sub
 
