@@ -48,6 +48,8 @@ Public Class tools
                 Return 7
             Case "8"
                 Return 8
+            Case "9"
+                Return 9
             Case "10"
                 Return 10
             Case "11"

@@ -22,6 +22,7 @@ Public Class ToolsTests
         Assert.Equal("15.12.2026", tools.tools.saveCastToDateString("15.12.2026 08:30"))
         Assert.True(tools.tools.checkIfInteger("12"))
         Assert.False(tools.tools.checkIfInteger("1,5"))
+        Assert.Equal(9, tools.tools.StringToInt("9"))
         Assert.Equal(12, tools.tools.StringToInt("12"))
         Assert.Equal("1234.5", tools.tools.ReformatDoubleUS(1234.5))
         Assert.Equal("0", tools.tools.ReformatDoubleUS(0.0))
