@@ -1,8 +1,9 @@
 ' Stand-in for WMI, which Mono lacks (GetObject("winmgmts:...") fails with error 429).
 ' Compiled into tools, where this GetObject takes precedence over Microsoft.VisualBasic's.
 ' ExecQuery answers Win32_Processor from the processor listing that Linux publishes
-' (/proc/cpuinfo): one object per physical processor, its ProcessorId built as on Windows from
-' the CPUID feature bits (EDX) and signature (EAX) that the listing names.
+' (/proc/cpuinfo): one object per physical processor (one in all when the listing names no
+' physical id), its ProcessorId built as on Windows from the CPUID feature bits (EDX) and
+' signature (EAX) that the listing names; on Arm, the main ID register that the listing spells.
 Imports System.IO
 
 Public Module WmiStandIn
@@ -28,7 +29,7 @@ Public Module WmiStandIn
                 If pos > 0 Then
                     fields(line.Substring(0, pos).Trim()) = line.Substring(pos + 1).Trim()
                 ElseIf fields.Count > 0 Then
-                    Dim physical As String = If(fields.ContainsKey("physical id"), fields("physical id"), fields("processor"))
+                    Dim physical As String = If(fields.ContainsKey("physical id"), fields("physical id"), "")
                     If Not seen.Contains(physical) Then
                         seen.Add(physical)
                         result.Add(New Win32_Processor With {.ProcessorId = ProcessorId(fields)})
@@ -40,6 +41,12 @@ Public Module WmiStandIn
         End Function
 
         Private Shared Function ProcessorId(ByVal fields As Dictionary(Of String, String)) As String
+            If fields.ContainsKey("CPU implementer") Then
+                ' MIDR: implementer [31:24], variant [23:20], architecture [19:16], part [15:4], revision [3:0].
+                Dim midr As Long = (Convert.ToInt64(fields("CPU implementer"), 16) << 24) Or (Convert.ToInt64(fields("CPU variant"), 16) << 20) Or
+                    (CLng(fields("CPU architecture")) << 16) Or (Convert.ToInt64(fields("CPU part"), 16) << 4) Or CLng(fields("CPU revision"))
+                Return midr.ToString("X16")
+            End If
             Dim family As Integer = CInt(fields("cpu family"))
             Dim model As Integer = CInt(fields("model"))
             Dim eax As Integer = CInt(fields("stepping")) Or ((model And &HF) << 4) Or ((model >> 4) << 16)

@@ -80,8 +80,16 @@ Public Class ToolsTests
     Public Sub CpuIdReadsThisMachinesProcessors()
         Dim id As String = tools.tools.CpuId()
         Assert.Matches("^[0-9A-F]{16}(, [0-9A-F]{16})*$", id)
-        Dim family As String = Regex.Match(IO.File.ReadAllText("/proc/cpuinfo"), "cpu family\s*:\s*(\d+)").Groups(1).Value
-        Assert.Equal(Math.Min(CInt(family), 15), Convert.ToInt32(id.Substring(13, 1), 16))
+        Dim cpuinfo As String = IO.File.ReadAllText("/proc/cpuinfo")
+        Dim family As Match = Regex.Match(cpuinfo, "cpu family\s*:\s*(\d+)")
+        If family.Success Then
+            Assert.Equal(Math.Min(CInt(family.Groups(1).Value), 15), Convert.ToInt32(id.Substring(13, 1), 16))
+        Else
+            ' Arm: one processor, its main ID register with the implementer in the top byte.
+            Dim implementer As String = Regex.Match(cpuinfo, "CPU implementer\s*:\s*0x([0-9a-f]+)").Groups(1).Value
+            Assert.Equal("00000000" & implementer.ToUpper().PadLeft(2, "0"c), id.Substring(0, 10))
+            Assert.Equal(16, id.Length)
+        End If
     End Sub
 
     <Fact>
