@@ -68,23 +68,22 @@ Namespace Global.System.Data.OleDb
         End Function
 
         ''' <summary>
-        ''' Drops [DALDEMEX].[dbo]., reads CONVERT(DATETIME,'...',104|120) and quoted dd.MM.yyyy
-        ''' dates as ISO text, turns @@Identity into last_insert_rowid() and SELECT TOP n into
-        ''' LIMIT n, and parts a number from a keyword that follows it (101WHERE).
+        ''' Drops [DALDEMEX].[dbo]., reads CONVERT(DATETIME,'...',104|120) and, after a WHERE, quoted
+        ''' dd.MM.yyyy dates as ISO text (other text stays as given), turns @@Identity into
+        ''' last_insert_rowid() and SELECT TOP n into LIMIT n, and parts a number from a keyword that
+        ''' follows it (101WHERE).
         ''' </summary>
         Friend Shared Function ToSqlite(ByVal sql As String) As String
             sql = Regex.Replace(sql, "\[DALDEMEX\]\.\[dbo\]\.", "", RegexOptions.IgnoreCase)
-            sql = Regex.Replace(sql, "CONVERT\s*\(\s*DATETIME\s*,\s*('(?:[^']|'')*')\s*,\s*(?:104|120)\s*\)", "$1", RegexOptions.IgnoreCase)
+            sql = Regex.Replace(sql, "CONVERT\s*\(\s*DATETIME\s*,\s*('(?:[^']|'')*')\s*,\s*(?:104|120)\s*\)", Function(m As Match) IsoDate(m.Groups(1).Value), RegexOptions.IgnoreCase)
             Dim limit As String = ""
+            Dim afterWhere As Boolean = False
             Dim parts() As String = Regex.Split(sql, "('(?:[^']|'')*')")
             For i As Integer = 0 To parts.Length - 1
                 If parts(i).StartsWith("'") Then
-                    Dim d As Match = Regex.Match(parts(i), "^'(\d{1,2})\.(\d{1,2})\.(\d{4})(?: (\d{1,2}):(\d{2})(?::(\d{2}))?)?'$")
-                    If d.Success Then
-                        Dim value As New DateTime(CInt(d.Groups(3).Value), CInt(d.Groups(2).Value), CInt(d.Groups(1).Value), Val(d.Groups(4).Value), Val(d.Groups(5).Value), Val(d.Groups(6).Value))
-                        parts(i) = "'" & value.ToString("yyyy-MM-dd HH:mm:ss") & "'"
-                    End If
+                    If afterWhere Then parts(i) = IsoDate(parts(i))
                 Else
+                    afterWhere = afterWhere OrElse Regex.IsMatch(parts(i), "\bWHERE\b", RegexOptions.IgnoreCase)
                     Dim top As Match = Regex.Match(parts(i), "\bTOP\s+(\d+)\s", RegexOptions.IgnoreCase)
                     If top.Success Then
                         limit = " LIMIT " & top.Groups(1).Value
@@ -95,6 +94,13 @@ Namespace Global.System.Data.OleDb
                 End If
             Next
             Return String.Concat(parts) & limit
+        End Function
+
+        Private Shared Function IsoDate(ByVal literal As String) As String
+            Dim d As Match = Regex.Match(literal, "^'(\d{1,2})\.(\d{1,2})\.(\d{4})(?: (\d{1,2}):(\d{2})(?::(\d{2}))?)?'$")
+            If Not d.Success Then Return literal
+            Dim value As New DateTime(CInt(d.Groups(3).Value), CInt(d.Groups(2).Value), CInt(d.Groups(1).Value), Val(d.Groups(4).Value), Val(d.Groups(5).Value), Val(d.Groups(6).Value))
+            Return "'" & value.ToString("yyyy-MM-dd HH:mm:ss") & "'"
         End Function
     End Class
 

@@ -268,8 +268,10 @@ Public Class SqlTests
         bs.IK_Kasse = "101"
         bs.Name_LE = "O'Neil"
         bs.DTAPath = "/dta"
+        bs.Rechnungsdatum = "16.12.2026"
+        bs.Erzeugt = "16.12.2026 10:00"
         sql.SQL.InsertBegleitschein(bs)
-        Assert.Equal("101|O'Neil||/dta", sql.SQL.runSelectAtomicSql("Ergosoft64", "SELECT IK_Kasse || '|' || Name_LE || '|' || Vorname_LE || '|' || DTAPath FROM Begleitschein"))
+        Assert.Equal("101|O'Neil||/dta|16.12.2026|16.12.2026 10:00", sql.SQL.runSelectAtomicSql("Ergosoft64", "SELECT IK_Kasse || '|' || Name_LE || '|' || Vorname_LE || '|' || DTAPath || '|' || Rechnungsdatum || '|' || Erzeugt FROM Begleitschein"))
         sql.SQL.runUpdateAtomicSql("Ergosoft64", "DELETE FROM Startparameter WHERE Parameter_Name = 'PrivRechnungNummer'")
         Assert.False(sql.SQL.getNextRechnungsnummer(number))
         Assert.Equal(0, number)
