@@ -104,26 +104,38 @@ Namespace Global.System.Data.OleDb
         End Function
     End Class
 
+    ''' <summary>
+    ''' Reads all rows at once and closes the SQLite reader, so that a reader its caller leaves open
+    ''' does not keep the database locked.
+    ''' </summary>
     Public Class OleDbDataReader
-        Private ReadOnly inner As SqliteDataReader
+        Private ReadOnly rows As New List(Of Object())
+        Private current As Integer = -1
 
         Friend Sub New(ByVal reader As SqliteDataReader)
-            inner = reader
+            Using reader
+                Do While reader.Read()
+                    Dim row(reader.FieldCount - 1) As Object
+                    reader.GetValues(row)
+                    rows.Add(row)
+                Loop
+            End Using
         End Sub
 
         Public Function Read() As Boolean
-            Return inner.Read()
+            current += 1
+            Return current < rows.Count
         End Function
 
         Public ReadOnly Property HasRows As Boolean
             Get
-                Return inner.HasRows
+                Return rows.Count > 0
             End Get
         End Property
 
         Default Public ReadOnly Property Item(ByVal i As Integer) As Object
             Get
-                Return inner.GetValue(i)
+                Return rows(current)(i)
             End Get
         End Property
     End Class

@@ -87,10 +87,15 @@ Public Class SqlTests
         Dim tooWide As String(,) = sql.SQL.runSelectMultiColSql("Ergosoft64", "SELECT Vorname FROM Benutzer ORDER BY lfdnr", 2)
         Assert.Equal(1, errors(1).ErrCode)
         Assert.Equal({"Anna", Nothing, Nothing}, sql.SQL.getDatensatz(tooWide, 0))
+        ' A read that ends in an error leaves its reader open; the next write still goes through.
+        sql.SQL.runSelectMultiColSql("Ergosoft64", "SELECT IDX FROM Standorte", 1, 0)
+        Assert.Equal(1, errors(2).ErrCode)
+        sql.SQL.runUpdateAtomicSql("Ergosoft64", "UPDATE Standorte SET Beschreibung = 'Zentrum' WHERE IDX = 1")
+        Assert.Equal("Zentrum", sql.SQL.getStandortDescrFromIDX(1))
 
         sql.SQL.Init("Data Source=" & Path.Combine(db & ".fehlt", "daldemex.db"))
         Assert.Null(sql.SQL.runSelectSql("Ergosoft64", "SELECT Vorname FROM Benutzer"))
-        Assert.Equal(12, errors(2).ErrCode)
+        Assert.Equal(12, errors(3).ErrCode)
         RemoveHandler sql.SQL.DBError, onError
     End Sub
 
