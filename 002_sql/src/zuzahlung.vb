@@ -105,7 +105,7 @@ Public Module zuzahlung
                 Else
                     ' An exemption lasts only to the end of the calendar year in which it started;
                     ' appointments in the following year are charged again.
-                    If tmp > (New DateTime(zaehl.Year, 12, 31)) Then
+                    If tmp.Date > (New DateTime(zaehl.Year, 12, 31)) Then
                         Return False            ' neue Saison Silvester zuzahlung erneut
                     Else
                         Return True
