@@ -212,11 +212,12 @@ Public Class SQL
             If dr.HasRows Then
                 undef = dr(0).ToString()
             End If
-            con.Close()
         Catch ex As Exception
             log("sql", ex.ToString)
             log("sql-Information sqlCommand:", Sqlcmd)
             DBErrorMessage(ex, Sqlcmd, "runSelectAtomicSql")
+        Finally
+            con.Close()
         End Try
 
         Return undef
@@ -240,11 +241,12 @@ Public Class SQL
                 undef(index) = dr(0).ToString()
                 index += 1
             Loop
-            con.Close()
         Catch ex As Exception
             log("sql", ex.ToString)
             log("sql-Information sqlCommand:", Sqlcmd)
             DBErrorMessage(ex, Sqlcmd, "runSelectSql")
+        Finally
+            con.Close()
         End Try
         Return undef
     End Function
@@ -302,11 +304,12 @@ Public Class SQL
                 RaiseEvent LoadEvent(Nothing, Nothing, index)
                 index += 1
             Loop
-            con.Close()
         Catch ex As Exception
             log("sql", ex.ToString)
             log("sql-Information sqlCommand:", Sqlcmd)
             DBErrorMessage(ex, Sqlcmd, "runSelectMultiColSql")
+        Finally
+            con.Close()
         End Try
         Return undef
     End Function
@@ -335,11 +338,12 @@ Public Class SQL
                 RaiseEvent LoadEvent(Nothing, Nothing, index)
                 index += 1
             Loop
-            con.Close()
         Catch ex As Exception
             log("sql", ex.ToString)
             log("sql-Information sqlCommand:", Sqlcmd)
             DBErrorMessage(ex, Sqlcmd, "runSelectMultiColSql")
+        Finally
+            con.Close()
         End Try
         Return undef
     End Function
@@ -421,7 +425,10 @@ Public Class SQL
 
     End Function
 
-    Public Shared Sub runUpdateAtomicSql(dbname As String, Sqlcmd As String)
+    ''' <summary>
+    ''' Returns False when the statement fails, after logging it and raising DBError.
+    ''' </summary>
+    Public Shared Function runUpdateAtomicSql(dbname As String, Sqlcmd As String) As Boolean
         Dim con As New OleDbConnection
         Dim cmd As New OleDbCommand
         Dim dr As OleDbDataReader
@@ -432,13 +439,16 @@ Public Class SQL
             con.Open()
             cmd.CommandText = Sqlcmd
             dr = cmd.ExecuteReader()
-            con.Close()
         Catch ex As Exception
             log("sql", ex.ToString)
             log("sql-Information sqlCommand:", Sqlcmd)
             DBErrorMessage(ex, Sqlcmd, "runUpdateAtomicSql")
+            Return False
+        Finally
+            con.Close()
         End Try
-    End Sub
+        Return True
+    End Function
     Public Shared Function runUpdateAtomicSqlGetIDentity(ByVal dbname As String, ByVal Sqlcmd As String) As Integer
         Dim con As New OleDbConnection
         Dim cmd As New OleDbCommand
@@ -457,11 +467,12 @@ Public Class SQL
             ' A NULL identity, for example from a table without an identity column, cannot be cast
             ' and ends in the Catch. The function then returns 0, as it does on any failure.
             idx = CType(cmd.ExecuteScalar(), Integer)
-            con.Close()
         Catch ex As Exception
             log("sql", ex.ToString)
             log("sql-Information sqlCommand:", Sqlcmd)
             DBErrorMessage(ex, Sqlcmd, "runUpdateAtomicSqlGetIDentity")
+        Finally
+            con.Close()
         End Try
         Return idx
     End Function
@@ -1262,7 +1273,7 @@ Public Class SQL
         Try
             SqlCmd = "UPDATE [DALDEMEX].[dbo].[Startparameter] SET Parameter_Value = " _
                     + (iResult + 1).ToString + "WHERE Parameter_Name = 'PrivRechnungNummer'"
-            runUpdateAtomicSql(DefaultConnection, SqlCmd)
+            If Not runUpdateAtomicSql(DefaultConnection, SqlCmd) Then Return False
         Catch ex As Exception
             Return False
         End Try
