@@ -25,12 +25,14 @@ Public Module SuperGrid
     Public Sub SaveTableGrouping(ByVal grid As SuperGridControl, ByRef p As Specialized.StringCollection)
 
         Dim list As List(Of GridColumn) = grid.PrimaryGrid.GroupColumns
-        Dim names = New Specialized.StringCollection
+        Dim names = If(p, New Specialized.StringCollection)
+        names.Clear()
         For Each gcol As GridColumn In list
             names.Add(gcol.Name)
         Next
-        ' p is ByRef, so the caller's variable is replaced by the new list before My.Settings.Save
-        ' runs. The save stores p only when the caller passed a My.Settings property.
+        ' The caller's collection is refilled in place: a My.Settings property passed ByRef is
+        ' written back only after the call returns, so My.Settings.Save sees the new list only
+        ' through that same collection.
         p = names
         My.Settings.Save()
     End Sub
@@ -116,13 +118,13 @@ Public Module SuperGrid
     End Function
 
     ''' <summary>
-    ''' Returns Value.ToString, or Nothing when GetCell finds no cell. With no declared type, the
-    ''' result is Object.
+    ''' Returns Value.ToString, or Nothing when GetCell finds no cell or the cell holds no value.
+    ''' With no declared type, the result is Object.
     ''' </summary>
     Public Function getCellContent(ByVal grid As SuperGridControl, ByVal row As Integer, ByVal collumn As Integer)
 
         Dim cell As GridCell = grid.GetCell(row, collumn)
-        If (cell IsNot Nothing) Then
+        If (cell IsNot Nothing AndAlso cell.Value IsNot Nothing) Then
             Return cell.Value.ToString
         End If
         Return Nothing
@@ -174,13 +176,13 @@ Public Module SuperGrid
 
 
     ''' <summary>
-    ''' Returns the Tag as a string, or Nothing when GetCell finds no cell.
+    ''' Returns the Tag as a string, or Nothing when GetCell finds no cell or its Tag was never set.
     ''' </summary>
     Public Function getCellTag(ByVal grid As SuperGridControl, ByVal row As Integer, ByVal collumn As String)
 
         Dim gcol As GridColumn = grid.PrimaryGrid.GridPanel.Columns(collumn)
         Dim cell As GridCell = grid.GetCell(row, gcol.ColumnIndex)
-        If cell IsNot Nothing Then
+        If cell IsNot Nothing AndAlso cell.Tag IsNot Nothing Then
             Return cell.Tag.ToString
         End If
         Return Nothing
@@ -284,11 +286,11 @@ Public Module SuperGrid
     End Sub
 
     ''' <summary>
-    ''' Marks rows by position from 0 up to VisibleRowCount - 1, then purges them in one step.
+    ''' Marks the rows that are visible, so not those a filter hides, then purges them in one step.
     ''' </summary>
     Public Sub deleteAllVisibleRows(ByVal grid As SuperGridControl)
-        For i = 0 To grid.PrimaryGrid.VisibleRowCount - 1
-            getRow(grid, i).IsDeleted = True
+        For i = 0 To grid.PrimaryGrid.Rows.Count - 1
+            If getRow(grid, i).Visible Then getRow(grid, i).IsDeleted = True
         Next
         grid.PrimaryGrid.PurgeDeletedRows()
     End Sub

@@ -119,6 +119,9 @@ Public Class ToolsTests
         Assert.Equal("b", SuperGrid.getCellContent(grid, 1, 0))
         Assert.Equal("2", SuperGrid.getCellContent(grid, 1, "Wert"))
         Assert.Null(SuperGrid.getCellContent(grid, 7, 0))
+        SuperGrid.setCellContent(grid, 0, 1, Nothing)
+        Assert.Null(SuperGrid.getCellContent(grid, 0, 1))
+        Assert.Null(SuperGrid.getCellTag(grid, 2, "Name"))
         SuperGrid.setCellContent(grid, 1, 0, "B")
         SuperGrid.setCellContent(grid, 1, "Wert", 20)
         Assert.Equal("B", SuperGrid.getRow(grid, 1).Cells(0).Value)
@@ -161,6 +164,10 @@ Public Class ToolsTests
         Assert.Equal("b", SuperGrid.getCellContent(grid, 0, 0))
     End Sub
 
+    Private Class GroupingSettings
+        Public Property Grouping As StringCollection
+    End Class
+
     <Fact>
     Public Sub SuperGridGroupingAndDeleting()
         Dim grid As SuperGridControl = NewGrid()
@@ -171,8 +178,14 @@ Public Class ToolsTests
         Dim saved As StringCollection = Nothing
         SuperGrid.SaveTableGrouping(grid, saved)
         Assert.Equal({"Wert", "Name"}, saved.Cast(Of String)().ToArray())
+        ' A settings property passed ByRef: the collection that Save sees holds the new grouping.
+        Dim settings As New GroupingSettings With {.Grouping = New StringCollection}
+        Dim seenBySave As StringCollection = settings.Grouping
+        SuperGrid.SaveTableGrouping(grid, settings.Grouping)
+        Assert.Equal({"Wert", "Name"}, seenBySave.Cast(Of String)().ToArray())
+        SuperGrid.getRow(grid, 0).Visible = False
         SuperGrid.deleteAllVisibleRows(grid)
-        Assert.Equal(0, grid.PrimaryGrid.Rows.Count)
+        Assert.Equal({"a"}, grid.PrimaryGrid.Rows.Select(Function(r) r.Cells(0).Value))
         grid = NewGrid()
         SuperGrid.defaultInit(grid, True, Color.Beige)
         SuperGrid.getRow(grid, 1).Visible = False
