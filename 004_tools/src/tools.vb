@@ -371,15 +371,17 @@ Public Class tools
             si.RedirectStandardOutput = True
             ' Redirecting standard output needs UseShellExecute off.
             si.UseShellExecute = False
-            Dim sr As StreamReader = Process.Start(si).StandardOutput
+            Using p As Process = Process.Start(si)
+                Dim sr As StreamReader = p.StandardOutput
 
-            Do While sr.EndOfStream = False
-                ' Each line overwrites the last, so only the final output line is returned. A
-                ' failed start returns "".
-                ShellExec = sr.ReadLine
-            Loop
+                Do While sr.EndOfStream = False
+                    ' Each line overwrites the last, so only the final output line is returned. A
+                    ' failed start returns "".
+                    ShellExec = sr.ReadLine
+                Loop
 
-            sr.Close()
+                sr.Close()
+            End Using
         Catch ex As Exception
             ShellExec = ""
         End Try
