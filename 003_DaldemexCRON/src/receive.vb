@@ -6,44 +6,48 @@ Imports System.Text.RegularExpressions
 
 Module receive
     Public Function FetchAllMessages(ByVal hostname As String, ByVal port As Integer, ByVal useSsl As Boolean, ByVal username As String, ByVal password As String) As List(Of Message)
-        Dim client As New Pop3Client
+        Dim allMessages As List(Of Message) = Nothing
+        Using client As New Pop3Client
 
 
-        Try
-            ' Connect to the server
-            client.Connect(hostname, port, useSsl)
+            Try
+                ' Connect to the server
+                client.Connect(hostname, port, useSsl)
 
-            ' Authenticate ourselves towards the server
-            client.Authenticate(username, password)
+                ' Authenticate ourselves towards the server
+                client.Authenticate(username, password)
 
-            ' Get the number of messages in the inbox
-            Dim messageCount As Integer = client.GetMessageCount
+                ' Get the number of messages in the inbox
+                Dim messageCount As Integer = client.GetMessageCount
 
-            ' We want to download all messages
-            Dim allMessages As List(Of Message) = New List(Of Message)(messageCount)
+                ' We want to download all messages
+                allMessages = New List(Of Message)(messageCount)
 
-            ' Messages are numbered in the interval: [1, messageCount]
-            ' Ergo: message numbers are 1-based.
-            ' Most servers give the latest message the highest number
+                ' Messages are numbered in the interval: [1, messageCount]
+                ' Ergo: message numbers are 1-based.
+                ' Most servers give the latest message the highest number
 
-            For i As Integer = messageCount To 1 Step -1
-                allMessages.Add(client.GetMessage(i, Nothing))
-                client.DeleteMessage(i)
-            Next i
+                For i As Integer = messageCount To 1 Step -1
+                    allMessages.Add(client.GetMessage(i, Nothing))
+                    client.DeleteMessage(i)
+                Next i
 
-            ' Now return the fetched messages
-            client.Disconnect()
-            Return allMessages
-        Catch e As Exception
-            Console.WriteLine("*** ERROR :" & e.ToString)
+                ' Now return the fetched messages
+                client.Disconnect()
+                Return allMessages
+            Catch e As Exception
+                Console.WriteLine("*** ERROR :" & e.ToString)
 
-            ' Something went wrong. Probably due to the server,
-            ' the network connection or the message was in a
-            ' wrong format. Look at the Inner exception
-            ' to get a .NET or OpenPop.NET exception.
-            client.Disconnect()
-            Return Nothing
-        End Try
+                ' Something went wrong. Probably due to the server,
+                ' the network connection or the message was in a
+                ' wrong format. Look at the Inner exception
+                ' to get a .NET or OpenPop.NET exception.
+                ' Disconnect commits the deletion of the messages fetched so far, so they are
+                ' returned (Nothing when none was fetched); the failed one stays on the server.
+                client.Disconnect()
+                Return allMessages
+            End Try
+        End Using
     End Function
     Public Sub getMails()
         Dim alleMails As List(Of Message) = New List(Of Message)
@@ -52,6 +56,9 @@ Module receive
 
 
         If (alleMails IsNot Nothing) Then
+            ' DOKU lines are taken only from the users' addresses (Firmenname1), to which the daily
+            ' update sends the [ID:n] tags.
+            Dim benutzerAdressen As String() = If(runSelectSql("Jalnevan64", "SELECT [Firmenname1] FROM [DALDEMEX].[dbo].[Benutzer] WHERE Firmenname1 <> ''"), New String() {})
             For i As Integer = 0 To alleMails.Count - 1
                 Console.WriteLine("*** Received : " & alleMails(i).Headers.From.Raw)
                 Dim body As String = alleMails(i).ToMailMessage.Body
@@ -61,7 +68,7 @@ Module receive
                 Dim ma As Match = re.Match(body)
                 Dim userIDX As Integer
 
-                If ma.Success Then
+                If ma.Success AndAlso benutzerAdressen.Contains(alleMails(i).Headers.From.Address, StringComparer.OrdinalIgnoreCase) Then
                     Console.WriteLine(ma.Value)
                     userIDX = saveCastToInteger(ma.Value.TrimStart("[").TrimEnd("]").Split(":")(1))
                     Dim reOperation As Regex = New Regex("(DOKU:.*)")

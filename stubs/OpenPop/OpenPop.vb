@@ -3,6 +3,7 @@
 ' 1-based here, as in OpenPop; MailKit counts from 0.
 Namespace OpenPop.Pop3
     Public Class Pop3Client
+        Implements IDisposable
         Private ReadOnly client As New MailKit.Net.Pop3.Pop3Client
 
         Public Sub Connect(ByVal hostname As String, ByVal port As Integer, ByVal useSsl As Boolean)
@@ -28,6 +29,10 @@ Namespace OpenPop.Pop3
         ''' <summary>Ends the session with QUIT, so that the server carries out the deletions.</summary>
         Public Sub Disconnect()
             client.Disconnect(True)
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            client.Dispose()
         End Sub
     End Class
 End Namespace
@@ -57,15 +62,18 @@ Namespace OpenPop.Mime
         Public ReadOnly Property From As RfcMailAddress
 
         Friend Sub New(ByVal mime As MimeKit.MimeMessage)
-            From = New RfcMailAddress(mime.Headers(MimeKit.HeaderId.From))
+            From = New RfcMailAddress(mime.Headers(MimeKit.HeaderId.From), If(mime.From.Mailboxes.Select(Function(m) m.Address).FirstOrDefault(), ""))
         End Sub
     End Class
 
     Public Class RfcMailAddress
         Public ReadOnly Property Raw As String
+        ''' <summary>The address alone, "" when the header names none.</summary>
+        Public ReadOnly Property Address As String
 
-        Friend Sub New(ByVal raw As String)
+        Friend Sub New(ByVal raw As String, ByVal address As String)
             Me.Raw = raw
+            Me.Address = address
         End Sub
     End Class
 End Namespace

@@ -81,8 +81,8 @@ Public Class ProgramTests
         Return result.ToString()
     End Function
 
-    Private Sub Mail(ByVal name As String, ByVal body As String)
-        File.WriteAllText(Path.Combine(maildir, "new", name), "From: Anna <anna@localhost>" & vbCrLf & "To: daldemex@localhost" & vbCrLf & "Subject: Doku" & vbCrLf & vbCrLf & body & vbCrLf)
+    Private Sub Mail(ByVal name As String, ByVal body As String, Optional ByVal from As String = "Anna <anna@localhost>")
+        File.WriteAllText(Path.Combine(maildir, "new", name), "From: " & from & vbCrLf & "To: daldemex@localhost" & vbCrLf & "Subject: Doku" & vbCrLf & vbCrLf & body & vbCrLf)
     End Sub
 
     <Fact>
@@ -105,12 +105,18 @@ Public Class ProgramTests
 
     <Fact>
     Public Sub DaemonTurnsDokuMailIntoPKarteiRow()
+        Exec(db, "INSERT INTO Benutzer (lfdnr, Vorname, Firmenname1) VALUES (1, 'Anna', 'Anna@localhost')")
         Mail("1.doku", "[ID:5]" & vbCrLf & "DOKU:Befund besprochen")
         Mail("2.gruss", "Hallo, ohne Kennung" & vbCrLf & "DOKU:nicht zuzuordnen")
-        Dim output As String = RunDaemon(Function(o) Regex.Matches(o, "\*\*\* Received").Count = 2 AndAlso o.Contains("*** UPDATE DOKU"))
+        Mail("3.fremd", "[ID:6]" & vbCrLf & "DOKU:von aussen", "Fremd <fremd@example.org>")
+        ' The server can't read this one (number 1, fetched last): the mails fetched before it are still taken.
+        Dim unreadable As String = Path.Combine(maildir, "new", "0.kaputt,S=3,W=3")
+        File.WriteAllText(unreadable, "x" & vbCrLf)
+        Process.Start("chmod", "000 " & unreadable).WaitForExit()
+        Dim output As String = RunDaemon(Function(o) Regex.Matches(o, "\*\*\* Received").Count = 3 AndAlso o.Contains("*** UPDATE DOKU"))
         Assert.Contains("*** UPDATE DOKU : 1", output)
         Assert.Equal(Date.Today.ToString("yyyy-MM-dd") & " 00:00:00|5|Befund besprochen;", Rows("SELECT strftime('%Y-%m-%d %H:%M:%S', Datum), IDX_Patient, trim(Inhalt, char(13)) FROM PKartei"))
-        Assert.Empty(Directory.GetFiles(Path.Combine(maildir, "new")).Concat(Directory.GetFiles(Path.Combine(maildir, "cur"))))
+        Assert.StartsWith("0.kaputt", Path.GetFileName(Directory.GetFiles(Path.Combine(maildir, "new")).Concat(Directory.GetFiles(Path.Combine(maildir, "cur"))).Single()))
     End Sub
 
     <Fact>
