@@ -7,6 +7,13 @@ Imports sql.SQL
 
 Module reminder
 
+    ''' <summary>
+    ''' A text value as iCalendar writes it: backslash, semicolon and comma escaped, line breaks as \n.
+    ''' </summary>
+    Public Function escapeICSText(ByVal text As String) As String
+        Return text.Replace("\", "\\").Replace(";", "\;").Replace(",", "\,").Replace(vbCrLf, "\n").Replace(vbLf, "\n").Replace(vbCr, "\n")
+    End Function
+
     Public Function buildICSAttachment(ByVal dtStart As DateTime, ByVal dtEnd As DateTime, ByVal location As String, ByVal summary As String) As MemoryStream
         Dim termineICS As New StringBuilder
         Dim format As String = "yyyyMMddTHHmmssZ"
@@ -27,10 +34,10 @@ Module reminder
         termineICS.AppendLine("CREATED:" & stamp)
         termineICS.AppendLine("X-ALT-DESC;FMTTYPE=text/html:")
         termineICS.AppendLine("LAST-MODIFIED:" & stamp)
-        termineICS.AppendLine("LOCATION:" & location)
+        termineICS.AppendLine("LOCATION:" & escapeICSText(location))
         termineICS.AppendLine("SEQUENCE:0")
         termineICS.AppendLine("STATUS:CONFIRMED")
-        termineICS.AppendLine("SUMMARY:" & summary)
+        termineICS.AppendLine("SUMMARY:" & escapeICSText(summary))
         termineICS.AppendLine("TRANSP:OPAQUE")
         termineICS.AppendLine("END:VEVENT")
         termineICS.AppendLine("END:VCALENDAR")
@@ -122,6 +129,9 @@ Module reminder
                 smtp.Send(mail)
             Catch e As Exception
                 Return -2
+            Finally
+                mail.Dispose()
+                smtp.Dispose()
             End Try
             Return 0
         End If
@@ -158,7 +168,8 @@ Module reminder
             Dim jetzt As DateTime
             jetzt = DateTime.Now
 
-            Dim start As DateTime = jetzt.Subtract(New TimeSpan(0, 5, 0))
+            ' The reminder is due alarm minutes before the appointment starts.
+            Dim start As DateTime = saveCastToDateTime(termin(2)).Subtract(New TimeSpan(0, newAlarm, 0))
             If (DateTime.Compare(start, jetzt) < 0) Then
                 Console.WriteLine("Sende Reminder fuer Termin IDX = " & termin(0))
                 Dim sqlTerminErinnerung As String

@@ -144,17 +144,20 @@ Public Class ProgramTests
     <Fact>
     Public Sub DaemonSendsRemindersThroughTherapistsProfile()
         Dim today As String = Date.Today.ToString("yyyy-MM-dd")
+        Dim tomorrow As String = Date.Today.AddDays(1).ToString("yyyy-MM-dd")
         Exec(db, "INSERT INTO Benutzer (lfdnr, Vorname, Firmenname1, Tagesupdate) VALUES (1, 'Anna', 'anna@localhost', 0), (2, 'Bert', 'bert@localhost', 0), (3, 'Cora', 'cora@localhost', 0);
             INSERT INTO smtpProfile VALUES (1, 2, 'bert', 'geheim', 'localhost', 2525, 'bert@localhost');
             INSERT INTO Termin (Therapeut, Datum, Uhrzeit, Bemerkung, Subject, Text, Reminder, Alarm) VALUES
-              (2, '" & today & " 08:00:00', '" & today & " 08:30:00', 'Raum 1', 'Ergo', 'Text A', 'mailto', 0),
-              (3, '" & today & " 09:00:00', '" & today & " 09:30:00', 'Raum 2', 'Team', 'Text B', 'mailto', 0),
+              (2, '" & tomorrow & " 00:00:00', '" & tomorrow & " 00:30:00', 'Raum 0', 'Morgen', 'Text 0', 'mailto', 0),
+              (2, '" & today & " 08:00:00', '" & today & " 08:30:00', 'Raum 1', 'Ergo', 'Text A', 'mailto', 1440),
+              (3, '" & today & " 09:00:00', '" & today & " 09:30:00', 'Raum 2', 'Team', 'Text B', 'mailto', 1440),
               (2, '" & today & " 10:00:00', '" & today & " 10:30:00', 'Raum 3', 'Alt', 'Text C', 'mailto', -1);")
         Dim output As String = RunDaemon(Function(o) o.Contains("** EMail gesendet") AndAlso o.Contains("-- Fehler (-1)"))
-        Assert.Contains("Sende Reminder fuer Termin IDX = 1" & vbLf & "** EMail gesendet", output)
-        Assert.Contains("Sende Reminder fuer Termin IDX = 2" & vbLf & "-- Fehler (-1): Mailprofil nicht konfiguriert fuer diesen Benutzer", output)
-        Assert.DoesNotContain("IDX = 3", output)
-        Assert.Equal("1|-1;2|-1;3|-1;", Rows("SELECT IDX, Alarm FROM Termin"))
+        Assert.Contains("Sende Reminder fuer Termin IDX = 2" & vbLf & "** EMail gesendet", output)
+        Assert.Contains("Sende Reminder fuer Termin IDX = 3" & vbLf & "-- Fehler (-1): Mailprofil nicht konfiguriert fuer diesen Benutzer", output)
+        Assert.DoesNotContain("IDX = 1" & vbLf, output)
+        Assert.DoesNotContain("IDX = 4", output)
+        Assert.Equal("1|0;2|-1;3|-1;4|-1;", Rows("SELECT IDX, Alarm FROM Termin"))
         Dim mail As String = SentMails().Single()
         Assert.Contains("To: bert@localhost", mail)
         Assert.Contains("Subject: [DALDEMEX] Terminerinnerung", mail)
