@@ -29,6 +29,9 @@ Module dailyUpdate
             smtp.Send(mail)
         Catch e As Exception
             Return -1
+        Finally
+            mail.Dispose()
+            smtp.Dispose()
         End Try
         Return 0
     End Function
@@ -84,10 +87,10 @@ Module dailyUpdate
             termineICS.AppendLine("CREATED:" & stamp)
             termineICS.AppendLine("X-ALT-DESC;FMTTYPE=text/html:")
             termineICS.AppendLine("LAST-MODIFIED:" & stamp)
-            termineICS.AppendLine("LOCATION:" & Standort)
+            termineICS.AppendLine("LOCATION:" & escapeICSText(Standort))
             termineICS.AppendLine("SEQUENCE:0")
             termineICS.AppendLine("STATUS:CONFIRMED")
-            termineICS.AppendLine("SUMMARY:" & Betreff)
+            termineICS.AppendLine("SUMMARY:" & escapeICSText(Betreff))
             termineICS.AppendLine("TRANSP:OPAQUE")
             termineICS.AppendLine("END:VEVENT")
         Next
@@ -101,7 +104,7 @@ Module dailyUpdate
         attachment.ContentDisposition.FileName = "Terminuebersicht.ics"
 
 
-        sendMail(globals.UserName, globals.Password, globals.SmtpHost, globals.SmtpPort, globals.From, globals.NameFrom, receiver, "Terminupdate", "Terminliste", attachment)
+        Dim gesendet As Boolean = sendMail(globals.UserName, globals.Password, globals.SmtpHost, globals.SmtpPort, globals.From, globals.NameFrom, receiver, "Terminupdate", "Terminliste", attachment) = 0
 
         For i = 0 To sql.SQL.getAnzahlDatensaetze(termine) - 1
             Dim body As String
@@ -116,10 +119,14 @@ Module dailyUpdate
             End If
 
 
-            sendMail(globals.UserName, globals.Password, globals.SmtpHost, globals.SmtpPort, globals.From, globals.NameFrom, receiver, "Terminerinnerung", body, Nothing)
+            If sendMail(globals.UserName, globals.Password, globals.SmtpHost, globals.SmtpPort, globals.From, globals.NameFrom, receiver, "Terminerinnerung", body, Nothing) <> 0 Then gesendet = False
         Next
 
-        Console.WriteLine("*** doUpdate:  Update gesendet an " & userName)
+        If gesendet Then
+            Console.WriteLine("*** doUpdate:  Update gesendet an " & userName)
+        Else
+            Console.WriteLine("-- Fehler: Update konnte nicht gesendet werden an " & userName)
+        End If
 
     End Sub
     Public Sub doUpdate(ByVal hour As Integer)
