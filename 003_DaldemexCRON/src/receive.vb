@@ -42,8 +42,8 @@ Module receive
                 ' the network connection or the message was in a
                 ' wrong format. Look at the Inner exception
                 ' to get a .NET or OpenPop.NET exception.
-                ' Disconnect commits the deletion of the messages fetched so far, so they are
-                ' returned (Nothing when none was fetched); the failed one stays on the server.
+                ' Disconnect commits the deletion of the messages fetched so far, so those are
+                ' returned; the failed one stays on the server.
                 client.Disconnect()
                 Return allMessages
             End Try
