@@ -14,7 +14,7 @@ Public Class ProgramTests
 
     Public Sub New()
         For Each ini As String In {"mailserver.ini", "dbconnection.ini"}
-            File.Copy(Path.Combine(Root, "003_DaldemexCRON", ini), Path.Combine(folder, ini))
+            File.Copy(Path.Combine(Root, "DaldemexCRON", ini), Path.Combine(folder, ini))
         Next
         For Each dir As String In {Path.Combine(maildir, "new"), Path.Combine(maildir, "cur"), smtpDir}
             For Each f As String In Directory.GetFiles(dir)

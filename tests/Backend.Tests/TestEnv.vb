@@ -3,7 +3,7 @@ Imports Mono.Data.Sqlite
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
-''' <summary>Paths of the checkout, and fresh databases made from 002_sql/daldemex.sql.</summary>
+''' <summary>Paths of the checkout, and fresh databases made from sql/daldemex.sql.</summary>
 Public Module TestEnv
     Public ReadOnly Root As String = FindRoot()
     Public ReadOnly MailRoot As String = "/tmp/daldemex-mail"
@@ -25,7 +25,7 @@ Public Module TestEnv
     ''' <summary>Makes daldemex.db in a new folder from the schema and returns its path.</summary>
     Public Function NewDatabase() As String
         Dim db As String = Path.Combine(NewFolder(), "daldemex.db")
-        Exec(db, File.ReadAllText(Path.Combine(Root, "002_sql", "daldemex.sql")))
+        Exec(db, File.ReadAllText(Path.Combine(Root, "sql", "daldemex.sql")))
         Return db
     End Function
 
