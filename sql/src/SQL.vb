@@ -40,12 +40,12 @@ Public Class SQL
         e.exceptionText = ex.ToString
         If ex1 IsNot Nothing Then
             If ex1.ErrorCode = -2147217900 Then
-                e.ErrCode = 11   ' Syntaxfehler 80040e14
+                e.ErrCode = eSQLErrCodes.SQLErrorWrongSyntax   ' Syntaxfehler 80040e14
             End If
             ' -2147467259 is the signed form of HRESULT 0x80004005, just as -2147217900 is
             ' 0x80040E14.
             If ex1.ErrorCode = -2147467259 Then
-                e.ErrCode = 12   ' kein zugriff auf sql server (server oder netzwerk nicht erreichbar, anderer wert bei networkprobem?
+                e.ErrCode = eSQLErrCodes.SQLErrorNoConnection   ' kein zugriff auf sql server (server oder netzwerk nicht erreichbar, anderer wert bei networkprobem?
             End If
         End If
 
@@ -254,7 +254,6 @@ Public Class SQL
     Public Shared Function arrayMerge(ByRef array1() As String, ByRef array2() As String) As String()
         Dim value1 As String
         Dim index As Integer = 0
-        Dim err As Exception
         Dim fullarray() As String = Nothing
         ' Returns Nothing if either array is Nothing or the lengths differ. Pairs are joined with
         ' a space: {"a","b"} and {"x","y"} give {"a x","b y"}.
@@ -267,7 +266,6 @@ Public Class SQL
             ' returned.
             fullarray(0) = " "
         Catch ex As Exception
-            err = ex
             log("sql", ex.ToString)
         End Try
 
@@ -502,21 +500,21 @@ Public Class SQL
     End Function
     Public Shared Function LoadTermineForUser(ByVal user As String) As String(,)
         Dim SqlCmd As String
-        Dim IBehaIDX As Integer
+        Dim ITherapeutIDX As Integer
         Dim termine As String(,)
         Dim tSize As Integer
 
 #Disable Warning BC42016 ' Implizite Konvertierung von "String" in "Integer".
         SqlCmd = "SELECT lfdnr FROM Benutzer WHERE Vorname = '" + EscapeSql(Convert.ToString(user)) + "'"
 #Enable Warning BC42016 ' Implizite Konvertierung von "String" in "Integer".
-        IBehaIDX = saveCastToInteger(runSelectAtomicSql("Ergosoft32", SqlCmd))
+        ITherapeutIDX = saveCastToInteger(runSelectAtomicSql("Ergosoft32", SqlCmd))
 
         ' The count must use the same filter as the SELECT below, because it sizes the result
         ' array.
-        SqlCmd = "SELECT COUNT(*) FROM [DALDEMEX].[dbo].[Termin] where Therapeut = " + IBehaIDX.ToString
+        SqlCmd = "SELECT COUNT(*) FROM [DALDEMEX].[dbo].[Termin] where Therapeut = " + ITherapeutIDX.ToString
         tSize = saveCastToInteger(runSelectAtomicSql(DefaultConnection, SqlCmd))
 
-        SqlCmd = "SELECT [IDX],[Therapeut],[Datum],[Uhrzeit],[Behandlung_IDX],[Behandlung_2],[Bemerkung],[Zugeordnet],[Patient],[Subject],[Text],[Kategorie],[Standort],[Resource] FROM Termin WHERE Therapeut = " + Convert.ToString(IBehaIDX)
+        SqlCmd = "SELECT [IDX],[Therapeut],[Datum],[Uhrzeit],[Behandlung_IDX],[Behandlung_2],[Bemerkung],[Zugeordnet],[Patient],[Subject],[Text],[Kategorie],[Standort],[Resource] FROM Termin WHERE Therapeut = " + Convert.ToString(ITherapeutIDX)
 
         ' 14 matches the 14 selected columns.
         termine = runSelectMultiColSql("BEHANDLUNG_64", SqlCmd, 14, tSize)
@@ -525,22 +523,22 @@ Public Class SQL
     End Function
     Public Shared Function LoadTermineForUser(ByVal user As String, ByVal von As Date, ByVal bis As Date) As String(,)
         Dim SqlCmd As String
-        Dim IBehaIDX As Integer
+        Dim ITherapeutIDX As Integer
         Dim termine As String(,)
         Dim tSize As Integer
 
 #Disable Warning BC42016 ' Implizite Konvertierung von "String" in "Integer".
         SqlCmd = "SELECT lfdnr FROM Benutzer WHERE Vorname = '" + EscapeSql(Convert.ToString(user)) + "'"
 #Enable Warning BC42016 ' Implizite Konvertierung von "String" in "Integer".
-        IBehaIDX = saveCastToInteger(runSelectAtomicSql("Ergosoft32", SqlCmd))
+        ITherapeutIDX = saveCastToInteger(runSelectAtomicSql("Ergosoft32", SqlCmd))
 
         ' Style 104 reads dd.mm.yyyy, matching the format string. Datum must lie after midnight of
         ' von. Uhrzeit, which holds the end time, must lie before midnight of bis, so appointments
         ' ending on the bis day are left out.
-        SqlCmd = "SELECT COUNT(*) FROM [DALDEMEX].[dbo].[Termin] where Therapeut = " + IBehaIDX.ToString + " and Datum > CONVERT(DATETIME,'" + von.ToString("dd.MM.yyyy") + "', 104) and Uhrzeit < CONVERT(DATETIME,'" + bis.ToString("dd.MM.yyyy") + "', 104)"
+        SqlCmd = "SELECT COUNT(*) FROM [DALDEMEX].[dbo].[Termin] where Therapeut = " + ITherapeutIDX.ToString + " and Datum > CONVERT(DATETIME,'" + von.ToString("dd.MM.yyyy") + "', 104) and Uhrzeit < CONVERT(DATETIME,'" + bis.ToString("dd.MM.yyyy") + "', 104)"
         tSize = saveCastToInteger(runSelectAtomicSql(DefaultConnection, SqlCmd))
 
-        SqlCmd = "SELECT [IDX],[Therapeut],[Datum],[Uhrzeit],[Behandlung_IDX],[Behandlung_2],[Bemerkung],[Zugeordnet],[Patient],[Subject],[Text],[Kategorie],[Standort],[Resource],[HMVTyp] FROM Termin WHERE Therapeut = " + Convert.ToString(IBehaIDX) + " and Datum > CONVERT(DATETIME,'" + von.ToString("dd.MM.yyyy") + "', 104) and Uhrzeit < CONVERT(DATETIME,'" + bis.ToString("dd.MM.yyyy") + "', 104)"
+        SqlCmd = "SELECT [IDX],[Therapeut],[Datum],[Uhrzeit],[Behandlung_IDX],[Behandlung_2],[Bemerkung],[Zugeordnet],[Patient],[Subject],[Text],[Kategorie],[Standort],[Resource],[HMVTyp] FROM Termin WHERE Therapeut = " + Convert.ToString(ITherapeutIDX) + " and Datum > CONVERT(DATETIME,'" + von.ToString("dd.MM.yyyy") + "', 104) and Uhrzeit < CONVERT(DATETIME,'" + bis.ToString("dd.MM.yyyy") + "', 104)"
 
         ' 15 columns, including HMVTyp.
         termine = runSelectMultiColSql("BEHANDLUNG_64", SqlCmd, 15, tSize)
@@ -549,20 +547,20 @@ Public Class SQL
     End Function
     Public Shared Function LoadTermineForUser(ByVal user As String, ByVal von As Date, ByVal bis As Date, ByVal standort As Integer) As String(,)
         Dim SqlCmd As String
-        Dim IBehaIDX As Integer
+        Dim ITherapeutIDX As Integer
         Dim termine As String(,)
         Dim tSize As Integer
 
 #Disable Warning BC42016 ' Implizite Konvertierung von "String" in "Integer".
         SqlCmd = "SELECT lfdnr FROM Benutzer WHERE Vorname = '" + EscapeSql(Convert.ToString(user)) + "'"
 #Enable Warning BC42016 ' Implizite Konvertierung von "String" in "Integer".
-        IBehaIDX = saveCastToInteger(runSelectAtomicSql("Ergosoft32", SqlCmd))
+        ITherapeutIDX = saveCastToInteger(runSelectAtomicSql("Ergosoft32", SqlCmd))
 
         ' Same filter as the SELECT below, including Standort, because the count sizes the result.
-        SqlCmd = "SELECT COUNT(*) FROM [DALDEMEX].[dbo].[Termin] where Standort = " + standort.ToString + " and Therapeut = " + IBehaIDX.ToString + " and Datum > CONVERT(DATETIME,'" + von.ToString("dd.MM.yyyy") + "', 104) and Uhrzeit < CONVERT(DATETIME,'" + bis.ToString("dd.MM.yyyy") + "', 104)"
+        SqlCmd = "SELECT COUNT(*) FROM [DALDEMEX].[dbo].[Termin] where Standort = " + standort.ToString + " and Therapeut = " + ITherapeutIDX.ToString + " and Datum > CONVERT(DATETIME,'" + von.ToString("dd.MM.yyyy") + "', 104) and Uhrzeit < CONVERT(DATETIME,'" + bis.ToString("dd.MM.yyyy") + "', 104)"
         tSize = saveCastToInteger(runSelectAtomicSql(DefaultConnection, SqlCmd))
 
-        SqlCmd = "SELECT [IDX],[Therapeut],[Datum],[Uhrzeit],[Behandlung_IDX],[Behandlung_2],[Bemerkung],[Zugeordnet],[Patient],[Subject],[Text],[Kategorie],[Standort],[Resource],[HMVTyp] FROM Termin WHERE Standort = " + standort.ToString + " and Therapeut = " + Convert.ToString(IBehaIDX) + " and Datum > CONVERT(DATETIME,'" + von.ToString("dd.MM.yyyy") + "', 104) and Uhrzeit < CONVERT(DATETIME,'" + bis.ToString("dd.MM.yyyy") + "', 104)"
+        SqlCmd = "SELECT [IDX],[Therapeut],[Datum],[Uhrzeit],[Behandlung_IDX],[Behandlung_2],[Bemerkung],[Zugeordnet],[Patient],[Subject],[Text],[Kategorie],[Standort],[Resource],[HMVTyp] FROM Termin WHERE Standort = " + standort.ToString + " and Therapeut = " + Convert.ToString(ITherapeutIDX) + " and Datum > CONVERT(DATETIME,'" + von.ToString("dd.MM.yyyy") + "', 104) and Uhrzeit < CONVERT(DATETIME,'" + bis.ToString("dd.MM.yyyy") + "', 104)"
 
         termine = runSelectMultiColSql("BEHANDLUNG_64", SqlCmd, 15, tSize)
         Return termine
@@ -627,14 +625,14 @@ Public Class SQL
         Dim undef(,) As String
         ' The result holds the eight tariff columns in this order plus an empty ninth entry. With
         ' no matching Position, all entries are Nothing.
-        SqlCmd = "SELECT  [AOK],[VDAK],[Sonstige],[Sonstige_1],[Sonstige_2],[Sonstige_3],[Privat_1],[Privat_2] FROM Verguetungssaetze_Neu WHERE [Position] = '" + EscapeSql(Convert.ToString(Leistung)) + "'"
+        SqlCmd = "SELECT  [AOK],[VDAK],[Sonstige],[Sonstige_1],[Sonstige_2],[Sonstige_3],[Privat_1],[Privat_2] FROM Verguetungssaetze_Neu WHERE [Position] = '" + EscapeSql(Leistung) + "'"
         undef = runSelectMultiColSql("ERGO_32", SqlCmd, 8)
         erg = getDatensatz(undef, 0)
         Return erg
     End Function
     Public Shared Function LoadSelbstbeteiligung(Leistung As String) As String
         Dim SqlCmd As String
-        SqlCmd = "SELECT Selbstbeteiligung FROM Verguetungssaetze_Neu WHERE [Position] = '" + EscapeSql(Convert.ToString(Leistung)) + "'"
+        SqlCmd = "SELECT Selbstbeteiligung FROM Verguetungssaetze_Neu WHERE [Position] = '" + EscapeSql(Leistung) + "'"
         Return runSelectAtomicSql("ERGO_32", SqlCmd)
     End Function
 
@@ -1076,10 +1074,8 @@ Public Class SQL
         Dim lTermine As String()
         Dim anzahl As Integer = 0
         Dim itermin As Integer
-        Dim iLoopIdx As Integer
 
-        iLoopIdx = Convert.ToInt32(IbehandlIdx)
-        SqlCmd = "SELECT IDX FROM Heilmittel WHERE  Behandlung_IDX = " + Convert.ToString(iLoopIdx)
+        SqlCmd = "SELECT IDX FROM Heilmittel WHERE  Behandlung_IDX = " + Convert.ToString(IbehandlIdx)
         Try
             IHeilmittelIdx1 = runSelectSql("BEHANDLUNG_64", SqlCmd)
         Catch ex As Exception
@@ -1089,13 +1085,13 @@ Public Class SQL
         ' anzahl der behandlungen termine holen
         If (IHeilmittelIdx1 IsNot Nothing) Then ' Heilmittel da, ganz sauber wäre zu prüfen ob Anzahl >0
             For itermin = 0 To (IHeilmittelIdx1.Length - 1)
-                SqlCmd = "SELECT Anzahl FROM Heilmittel WHERE IDX = " + Convert.ToString(IHeilmittelIdx1(itermin))
+                SqlCmd = "SELECT Anzahl FROM Heilmittel WHERE IDX = " + IHeilmittelIdx1(itermin)
                 Try
                     anzahl = anzahl + Convert.ToInt32(runSelectAtomicSql("BEHANDLUNG_64", SqlCmd))
                 Catch ex As Exception
                     log("LoadTermine2", ex.ToString)
                 End Try
-                SqlCmd = "SELECT Datum FROM Termin WHERE  Behandlung_IDX = " + Convert.ToString(IHeilmittelIdx1(itermin))
+                SqlCmd = "SELECT Datum FROM Termin WHERE  Behandlung_IDX = " + IHeilmittelIdx1(itermin)
                 Try
                     lTermine = runSelectSql("BEHANDLUNG_64", SqlCmd)
                     If lTermine IsNot Nothing Then
@@ -1119,10 +1115,8 @@ Public Class SQL
         Dim lTermine As String()
         Dim anzahl As Integer = 0
         Dim itermin As Integer
-        Dim iLoopIdx As Integer
 
-        iLoopIdx = Convert.ToInt32(IbehandlIdx)
-        SqlCmd = "SELECT IDX FROM Heilmittel WHERE  Behandlung_IDX = " + Convert.ToString(iLoopIdx)
+        SqlCmd = "SELECT IDX FROM Heilmittel WHERE  Behandlung_IDX = " + Convert.ToString(IbehandlIdx)
         Try
             IHeilmittelIdx1 = runSelectSql("BEHANDLUNG_64", SqlCmd)
         Catch ex As Exception
@@ -1132,14 +1126,14 @@ Public Class SQL
         ' anzahl der behandlungen termine holen
         If (IHeilmittelIdx1 IsNot Nothing) Then ' Heilmittel da, ganz sauber wäre zu prüfen ob Anzahl >0
             For itermin = 0 To (IHeilmittelIdx1.Length - 1)
-                SqlCmd = "SELECT Anzahl FROM Heilmittel WHERE IDX = " + Convert.ToString(IHeilmittelIdx1(itermin))
+                SqlCmd = "SELECT Anzahl FROM Heilmittel WHERE IDX = " + IHeilmittelIdx1(itermin)
                 Try
                     anzahl = anzahl + Convert.ToInt32(runSelectAtomicSql("BEHANDLUNG_64", SqlCmd))
                 Catch ex As Exception
                     log("LoadTermine2", ex.ToString)
                 End Try
                 ' Only Kategorie 2 appointments count as attended here.
-                SqlCmd = "SELECT Datum FROM Termin WHERE Kategorie = 2 and Behandlung_IDX = " + Convert.ToString(IHeilmittelIdx1(itermin))
+                SqlCmd = "SELECT Datum FROM Termin WHERE Kategorie = 2 and Behandlung_IDX = " + IHeilmittelIdx1(itermin)
                 Try
                     lTermine = runSelectSql("BEHANDLUNG_64", SqlCmd)
                     If lTermine IsNot Nothing Then
@@ -1159,12 +1153,10 @@ Public Class SQL
         Dim IHeilmittelIdx As String = ""
         Dim SqlCmd As String
         Dim iTermine(,) As String = Nothing
-        Dim iLoopIdx As Integer
 
         ' lade das ID des primär HM mit entsprechendem type
-        iLoopIdx = Convert.ToInt32(IbehandlIdx)
         ' The primary remedy has HMType 0. If several rows match, the first one read is used.
-        SqlCmd = "SELECT IDX FROM Heilmittel WHERE  Behandlung_IDX = " + Convert.ToString(iLoopIdx) + " and HMType = 0"
+        SqlCmd = "SELECT IDX FROM Heilmittel WHERE  Behandlung_IDX = " + Convert.ToString(IbehandlIdx) + " and HMType = 0"
         Try
             IHeilmittelIdx = runSelectAtomicSql("BEHANDLUNG_64", SqlCmd)
         Catch ex As Exception
@@ -1173,7 +1165,7 @@ Public Class SQL
         If IHeilmittelIdx IsNot Nothing And IHeilmittelIdx <> "" And IHeilmittelIdx <> " " Then
 
             ' anzahl der behandlungen termine holen
-            SqlCmd = "SELECT Datum, Kategorie,IDX,Therapeut FROM Termin WHERE  Behandlung_IDX = " + Convert.ToString(IHeilmittelIdx) + " order by Datum"
+            SqlCmd = "SELECT Datum, Kategorie,IDX,Therapeut FROM Termin WHERE  Behandlung_IDX = " + IHeilmittelIdx + " order by Datum"
             ' The result is (4, n) with Datum, Kategorie, IDX and Therapeut, ordered by Datum.
             ' Nothing is returned when no primary remedy exists.
             iTermine = runSelectMultiColSql("BEHANDLUNG_64", SqlCmd, 4)
@@ -1185,11 +1177,9 @@ Public Class SQL
         Dim IHeilmittelIdx As String = ""
         Dim SqlCmd As String
         Dim iTermine(,) As String = Nothing
-        Dim iLoopIdx As Integer
 
         ' lade das ID des primär HM mit entsprechendem type
-        iLoopIdx = Convert.ToInt32(IbehandlIdx)
-        SqlCmd = "SELECT IDX FROM Heilmittel WHERE  Behandlung_IDX = " + Convert.ToString(iLoopIdx) + " and HMType = 0"
+        SqlCmd = "SELECT IDX FROM Heilmittel WHERE  Behandlung_IDX = " + Convert.ToString(IbehandlIdx) + " and HMType = 0"
         Try
             IHeilmittelIdx = runSelectAtomicSql("BEHANDLUNG_64", SqlCmd)
         Catch ex As Exception
@@ -1198,7 +1188,7 @@ Public Class SQL
         If IHeilmittelIdx IsNot Nothing And IHeilmittelIdx <> "" And IHeilmittelIdx <> " " Then
 
             ' anzahl der behandlungen termine holen
-            SqlCmd = "SELECT Datum, Kategorie,IDX,Therapeut FROM Termin WHERE  Kategorie = 2 and Behandlung_IDX = " + Convert.ToString(IHeilmittelIdx) + " order by Datum"
+            SqlCmd = "SELECT Datum, Kategorie,IDX,Therapeut FROM Termin WHERE  Kategorie = 2 and Behandlung_IDX = " + IHeilmittelIdx + " order by Datum"
             ' Same layout as LoadTermineFuerPrimaeresHM, but limited to Kategorie 2.
             iTermine = runSelectMultiColSql("BEHANDLUNG_64", SqlCmd, 4)
         End If

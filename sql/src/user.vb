@@ -57,10 +57,10 @@ Public Module user
     End Function
 
     Public Function getEmailProfileForUser(userIDX As Integer) As String()
-        Dim sSQL As String = "SELECT " & " * " & " FROM [DALDEMEX].[dbo].[smtpProfile] where User_IDX = " & " " & userIDX.ToString
+        Dim sSQL As String = "SELECT * FROM [DALDEMEX].[dbo].[smtpProfile] where User_IDX = " & userIDX.ToString
         ' Only the first profile row for the user is returned. Its width comes from
         ' eEmailProfileTableFullRow.__Length (7).
-        Return getDatensatz(runSelectMultiColSql("Ergosoft64", sSQL, rows.eEmailProfileTableFullRow.__Length), 0)
+        Return getDatensatz(runSelectMultiColSql(DefaultConnection, sSQL, rows.eEmailProfileTableFullRow.__Length), 0)
     End Function
 
 

@@ -56,12 +56,12 @@ Public Module zuzahlung
         Dim retval As String
 
         sSQL = "SELECT [Wertstellung] FROM [DALDEMEX].[dbo].[Verguetungssaetze_Neu] where Position = '" & Replace(__leistung, "'", "''") & "'"
-        retval = runSelectAtomicSql("Ergosoft64", sSQL)
+        retval = runSelectAtomicSql(DefaultConnection, sSQL)
 
         __wertstellung = tools.tools.saveCastToInteger(retval)
 
         sSQL = "SELECT Selbstbeteiligung FROM [DALDEMEX].[dbo].[Verguetungssaetze_Neu] where Position = '" & Replace(__leistung, "'", "''") & "'"
-        retval = runSelectAtomicSql("Ergosoft64", sSQL)
+        retval = runSelectAtomicSql(DefaultConnection, sSQL)
 
         ' Trailing spaces are trimmed so a padded "J" still counts. Any other value, including
         ' empty, means no patient share.
@@ -231,7 +231,7 @@ Public Module zuzahlung
         ' units at 30.00 under ersterBehandlungstag: 6 × 3.00 + 10.00 = 28.00.
         Dim ersterTermin() As String = getDatensatz(termindata, 0)
         If isZuzahlungsbefreit(CDate(patdata(rows.ePatientTableFullRow.geboren)), CBool(patdata(rows.ePatientTableFullRow.Frei)), patdata(rows.ePatientTableFullRow.befreit_ab), ersterTermin(0), bVerordnungBefreit, valid) = False Then
-            gpreisHM = gpreisHM + 10.0
+            gpreisHM = gpreisHM + rezeptgebuehr
         End If
 
         gpreisHM = RoundCorrect(gpreisHM, 2)
