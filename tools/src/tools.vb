@@ -28,7 +28,6 @@ Public Class tools
     End Function
 
     Public Shared Function StringToInt(ByVal s As String) As Integer
-        StringToInt = Nothing
         Select Case s
             Case "0"
                 Return 0
@@ -64,29 +63,28 @@ Public Class tools
 
     Public Shared Function toDateString(ByVal d As Date) As String
         Dim s As String = d.ToString
-        Dim c As Char() = s.ToCharArray
         Dim inp(13) As Char
 
-        If c.Length <> 19 Then
+        If s.Length <> 19 Then
             toDateString = "__INVALID_DATE_TIME__"
         Else
             ' Picks characters by position, so it depends on the current culture's ToString
             ' layout. For dd.MM.yyyy HH:mm:ss (19 chars) the result is yyyyMMddHHmmss. Any other
             ' length returns the marker text instead.
-            inp(0) = CChar(s.Chars(6))
-            inp(1) = CChar(s.Chars(7))
-            inp(2) = CChar(s.Chars(8))
-            inp(3) = CChar(s.Chars(9))
-            inp(4) = CChar(s.Chars(3))
-            inp(5) = CChar(s.Chars(4))
-            inp(6) = CChar(s.Chars(0))
-            inp(7) = CChar(s.Chars(1))
-            inp(8) = CChar(s.Chars(11))
-            inp(9) = CChar(s.Chars(12))
-            inp(10) = CChar(s.Chars(14))
-            inp(11) = CChar(s.Chars(15))
-            inp(12) = CChar(s.Chars(17))
-            inp(13) = CChar(s.Chars(18))
+            inp(0) = s.Chars(6)
+            inp(1) = s.Chars(7)
+            inp(2) = s.Chars(8)
+            inp(3) = s.Chars(9)
+            inp(4) = s.Chars(3)
+            inp(5) = s.Chars(4)
+            inp(6) = s.Chars(0)
+            inp(7) = s.Chars(1)
+            inp(8) = s.Chars(11)
+            inp(9) = s.Chars(12)
+            inp(10) = s.Chars(14)
+            inp(11) = s.Chars(15)
+            inp(12) = s.Chars(17)
+            inp(13) = s.Chars(18)
             toDateString = New String(inp)
         End If
     End Function
@@ -133,17 +131,17 @@ Public Class tools
     End Function
 
     Public Shared Function ReformatDoubleDE(ByVal sourceDouble As Double) As String
-        Dim usCulture As CultureInfo
-        usCulture = CultureInfo.CreateSpecificCulture("de-DE")
+        Dim deCulture As CultureInfo
+        deCulture = CultureInfo.CreateSpecificCulture("de-DE")
         ' F2 always gives two decimals with a comma, so 1234.5 gives "1234,50".
-        Dim target As String = sourceDouble.ToString("F2", usCulture)
+        Dim target As String = sourceDouble.ToString("F2", deCulture)
         If target = "" Or target Is Nothing Then target = 0
         Return target
     End Function
 
     Public Shared Function ReformatDoubleDE(ByVal sourceDouble As String) As String
-        Dim usCulture As CultureInfo
-        usCulture = CultureInfo.CreateSpecificCulture("de-DE")
+        Dim deCulture As CultureInfo
+        deCulture = CultureInfo.CreateSpecificCulture("de-DE")
 
         Dim inp As Double
         Dim target As String
@@ -153,7 +151,7 @@ Public Class tools
             Return Nothing
         End Try
 
-        target = inp.ToString("F2", usCulture)
+        target = inp.ToString("F2", deCulture)
 
         If target = "" Or target Is Nothing Then target = 0
         Return target
@@ -191,7 +189,6 @@ Public Class tools
     End Function
 
     Public Shared Function DateLastMonthEnd() As DateTime
-        Dim q As Date = Date.Today
         Dim q2 As Date = DateLastMonthStart()
         q2 = q2.AddMonths(1)
         ' One day before the first of this month, so it covers 28 to 31 days.
@@ -225,14 +222,14 @@ Public Class tools
     End Function
 
     Public Shared Function DateTodayStart() As String
-        Return Date.Today.ToShortDateString & " " & "00:00:00"
+        Return Date.Today.ToShortDateString & " 00:00:00"
     End Function
 
     Public Shared Function DateTodayEnd() As String
         Dim d As Date = Date.Today
         ' Midnight at the start of tomorrow. The text comes from the culture's short date format.
         d = d.AddDays(1)
-        Return d.ToShortDateString & " " & "00:00:00"
+        Return d.ToShortDateString & " 00:00:00"
     End Function
 
     Public Shared Function saveCastToDouble(ByVal d As String) As Double
@@ -247,7 +244,7 @@ Public Class tools
     End Function
 
     Public Shared Function saveCastToInteger(ByVal d As String) As Integer
-        Dim i As Double
+        Dim i As Integer
         Try
             ' Text with decimals, or text out of Int32 range, throws here and gives 0.
             i = System.Convert.ToInt32(d)
@@ -259,8 +256,7 @@ Public Class tools
 
     Public Shared Function saveCastToDateTime(ByVal d As String) As Date
         Try
-            Dim i As Date = System.Convert.ToDateTime(d)
-            Return i
+            Return System.Convert.ToDateTime(d)
         Catch
             Return "01.01.1970"
         End Try
@@ -268,8 +264,7 @@ Public Class tools
 
     Public Shared Function saveCastToDateString(ByVal d As String) As String
         Try
-            Dim i As Date = System.Convert.ToDateTime(d)
-            Return i.ToShortDateString
+            Return System.Convert.ToDateTime(d).ToShortDateString
         Catch
             ' On failure the literal text is returned, not a ToShortDateString result, so its
             ' format may differ from a successful result.
@@ -279,8 +274,7 @@ Public Class tools
 
     Public Shared Function saveCastToDateTime(ByVal d As String, ByVal DateIfFailed As Date) As Date
         Try
-            Dim i As Date = System.Convert.ToDateTime(d)
-            Return i
+            Return System.Convert.ToDateTime(d)
         Catch
             Return DateIfFailed
         End Try
@@ -348,10 +342,8 @@ Public Class tools
         If File.Exists(sFilename) Then
             Dim objReader As New IO.StreamReader(sFilename)
             Do While objReader.Peek() <> -1
-                Dim tempText As String
                 ' Lines are appended to whatever text already holds, each ending in CR only.
-                tempText = objReader.ReadLine() & vbCr
-                text += tempText
+                text += objReader.ReadLine() & vbCr
             Loop
             objReader.Close()
             ' The String return makes this "1" or "0".
