@@ -9,7 +9,6 @@ Public Module SuperGrid
     ''' </summary>
     Public Sub LoadTableGrouping(ByVal grid As SuperGridControl, ByVal p As Specialized.StringCollection)
 
-        Dim names = New Specialized.StringCollection
         If Not p Is Nothing Then
             For Each name As String In p
                 grid.PrimaryGrid.GroupColumns.Add(grid.PrimaryGrid.Columns(name))
