@@ -110,11 +110,11 @@ Module dailyUpdate
             Dim body As String
 
             Dim ter As String() = sql.SQL.getDatensatz(termine, i)
-            Dim userIDXForAppointment As Integer = tools.tools.saveCastToInteger(ter(8))
+            Dim patientIDXForAppointment As Integer = tools.tools.saveCastToInteger(ter(8))
 
             body = ter(2) & " bis " & ter(3) & ControlChars.NewLine & ter(9) & ControlChars.NewLine & ter(6) & ControlChars.NewLine & ter(10)
-            If userIDXForAppointment <> 0 Then
-                body = body & ControlChars.NewLine & "[ID:" & userIDXForAppointment.ToString & "]"
+            If patientIDXForAppointment <> 0 Then
+                body = body & ControlChars.NewLine & "[ID:" & patientIDXForAppointment.ToString & "]"
 
             End If
 

@@ -50,9 +50,7 @@ Module receive
         End Using
     End Function
     Public Sub getMails()
-        Dim alleMails As List(Of Message) = New List(Of Message)
-
-        alleMails = FetchAllMessages(Pop3Host, Pop3Port, True, UserName, Password)
+        Dim alleMails As List(Of Message) = FetchAllMessages(Pop3Host, Pop3Port, True, UserName, Password)
 
 
         If (alleMails IsNot Nothing) Then
@@ -66,11 +64,11 @@ Module receive
 
                 Dim re As Regex = New Regex("(\[ID:[1234567890]{1,}\])")
                 Dim ma As Match = re.Match(body)
-                Dim userIDX As Integer
+                Dim patientIDX As Integer
 
                 If ma.Success AndAlso benutzerAdressen.Contains(alleMails(i).Headers.From.Address, StringComparer.OrdinalIgnoreCase) Then
                     Console.WriteLine(ma.Value)
-                    userIDX = saveCastToInteger(ma.Value.TrimStart("[").TrimEnd("]").Split(":")(1))
+                    patientIDX = saveCastToInteger(ma.Value.TrimStart("[").TrimEnd("]").Split(":")(1))
                     Dim reOperation As Regex = New Regex("(DOKU:.*)")
                     Dim maOperation As Match = reOperation.Match(body)
 
@@ -89,7 +87,7 @@ Module receive
                             spaltennamen(2) = "Inhalt"
 
                             datenwerte(0) = "Convert(DateTime,'" & DateTime.Now.ToString("dd.MM.yyyy") & "', 104)"
-                            datenwerte(1) = userIDX.ToString
+                            datenwerte(1) = patientIDX.ToString
                             datenwerte(2) = " '" & splitterOperation(1).Replace("'", "''") & "'"
 
                             Dim newidx As Integer = 0

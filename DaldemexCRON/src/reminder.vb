@@ -87,7 +87,7 @@ Module reminder
             smtp.Host = profile(4)
 
             If profile(5) Is Nothing Then
-                smtp.Port = "25"
+                smtp.Port = 25
             Else
                 smtp.Port = profile(5)
             End If
