@@ -16,7 +16,7 @@ namespace QuaneVan
 				
 				int processcount = 0;
 			    for ( i = 0; i <= ps.Length - 1 ; i++ ) {
-			        if (ps[i].ProcessName == "DaldemexCRON") {
+			        if (ps[i].ProcessName == sProcessName) {
 			        	processcount += 1;
 			        }
 			    }
