@@ -80,10 +80,10 @@ Public Module zuzahlung
     ''' and the result is False.
     ''' </summary>
     Public Function isZuzahlStatusBefreitTermingenau(ByVal gebDatum As Date, ByVal befreit As Boolean, ByVal befreitAb As String, ByVal Datum As String, ByRef valid As Boolean) As Boolean
-        Dim tmp, zaehl As Date
+        Dim terminDatum, befreitAbDatum As Date
 
         Try
-            tmp = DateTime.Parse(Datum)
+            terminDatum = DateTime.Parse(Datum)
             valid = True
         Catch ex As Exception
             valid = False
@@ -91,21 +91,21 @@ Public Module zuzahlung
         End Try
 
         Try
-            zaehl = DateTime.Parse(befreitAb)
+            befreitAbDatum = DateTime.Parse(befreitAb)
             valid = True
         Catch ex As Exception
             valid = False
             Return False
         End Try
 
-        If aelterAls18(gebDatum, tmp) = True Then
+        If aelterAls18(gebDatum, terminDatum) = True Then
             If befreit = True Then
-                If tmp < befreitAb Then                            'herausgefunden Zuzahlung gezahlt
+                If terminDatum < befreitAb Then                    'herausgefunden Zuzahlung gezahlt
                     Return False
                 Else
                     ' An exemption lasts only to the end of the calendar year in which it started;
                     ' appointments in the following year are charged again.
-                    If tmp.Date > (New DateTime(zaehl.Year, 12, 31)) Then
+                    If terminDatum.Date > (New DateTime(befreitAbDatum.Year, 12, 31)) Then
                         Return False            ' neue Saison Silvester zuzahlung erneut
                     Else
                         Return True
@@ -248,7 +248,7 @@ Public Module zuzahlung
     Public Function calcZuzahlungTermin(Leistung As String, Epreis As Double, termin As String, patientIDX As Integer) As Double
         Dim selbst As Boolean
         Dim wertstellung As Integer
-        Dim _befreit As Boolean = False
+        Dim valid As Boolean = False
         Dim gpreis As Double
         Dim patdata() As String
 
@@ -257,7 +257,7 @@ Public Module zuzahlung
         patdata = SQL.LoadPatientEverythingFromID(patientIDX)
         Select Case wertstellung
             Case eWertstellung.Behandlungstage
-                If isZuzahlStatusBefreitTermingenau(CDate(patdata(rows.ePatientTableFullRow.geboren)), CBool(patdata(rows.ePatientTableFullRow.Frei)), patdata(rows.ePatientTableFullRow.befreit_ab), termin, _befreit) Then
+                If isZuzahlStatusBefreitTermingenau(CDate(patdata(rows.ePatientTableFullRow.geboren)), CBool(patdata(rows.ePatientTableFullRow.Frei)), patdata(rows.ePatientTableFullRow.befreit_ab), termin, valid) Then
                     gpreis = gpreis + 0.0
                 Else
                     If selbst = True Then
